@@ -132,14 +132,14 @@ Public Class Avi
     Public Declare Function AVIStreamSetFormat Lib "avifil32.dll" (ByVal pavi As Integer, ByVal lPos As Integer, ByRef lpFormat As PCMWAVEFORMAT, ByVal cbFormat As Integer) As Integer
 
     Public Declare Function AVIStreamWrite Lib "avifil32.dll" (ByVal pavi As Integer, ByVal lStart As Integer, ByVal lSamples As Integer, _
-                    ByVal lpBuffer As Integer, ByVal cbBuffer As Integer, ByVal dwFlags As Integer, _
+                    ByVal lpBuffer As IntPtr, ByVal cbBuffer As Integer, ByVal dwFlags As Integer, _
                     ByRef plSampWritten As Integer, ByRef plBytesWritten As Integer) As Integer
     Public Declare Function AVIFileGetStream Lib "avifil32.dll" (ByVal pfile As Integer, ByRef ppaviStream As Integer, ByVal fccType As Integer, ByVal lParam As Integer) As Integer
     Public Declare Function AVIStreamInfo Lib "avifil32.dll" (ByVal pAVIStream As Integer, ByRef psi As STREAMINFO, ByVal lSize As Integer) As Integer
     Public Declare Function AVIStreamStart Lib "avifil32.dll" (ByVal pavi As Integer) As Integer
     Public Declare Function AVIStreamLength Lib "avifil32.dll" (ByVal pavi As Integer) As Integer
     Public Declare Function AVIStreamGetFrameOpen Lib "avifil32.dll" (ByVal pAVIStream As Integer, ByRef bih As BITMAPINFOHEADER) As Integer
-    Public Declare Function AVIStreamGetFrame Lib "avifil32.dll" (ByVal pGetFrameObj As Integer, ByVal lPos As Integer) As Integer
+    Public Declare Function AVIStreamGetFrame Lib "avifil32.dll" (ByVal pGetFrameObj As Integer, ByVal lPos As Integer) As IntPtr
 
     Public Declare Function AVIStreamGetFrameClose Lib "avifil32.dll" (ByVal pGetFrameObj As Integer) As Integer
 
@@ -248,23 +248,23 @@ Public Class Avi
     ''' </summary>
     Private Sub SaveBitmap(ByVal i As Integer, ByVal strSaveFolder As String)
         Try
-            Dim pData As Integer = AVIStreamGetFrame(hGetFrame, i)
+            Dim pData As IntPtr = AVIStreamGetFrame(hGetFrame, i)
             Dim bih = New BITMAPINFOHEADER()
-            bih = Marshal.PtrToStructure(New IntPtr(pData), bih.GetType)
+            bih = Marshal.PtrToStructure(pData, bih.GetType)
             Dim bits(bih.biSizeImage) As Byte
             '+SizeOf... means the beginning of bitmap data
-            Dim pBits As Integer = pData + Marshal.SizeOf(bih)
+            Dim pBits As IntPtr = pData + Marshal.SizeOf(bih)
             For j As Integer = 0 To bits.Length - 1
-                bits(j) = Marshal.ReadByte(New IntPtr(pBits))
+                bits(j) = Marshal.ReadByte(pBits)
                 pBits += 1
             Next
             'HEADER & INFO for out Stream:
             Dim bih2(Marshal.SizeOf(bih)) As Byte
             Dim hMem As IntPtr = Marshal.AllocHGlobal(bih2.Length)
             Marshal.StructureToPtr(bih, hMem, False)
-            pBits = hMem.ToInt32
+            pBits = hMem
             For j As Integer = 0 To bih2.Length - 1
-                bih2(j) = Marshal.ReadByte(New IntPtr(pBits))
+                bih2(j) = Marshal.ReadByte(pBits)
                 pBits += 1
             Next
             'bmpfileheader:
@@ -345,7 +345,7 @@ Public Class Avi
             ' The byte count is stride times height, and the stride includes each row's padding to
             ' a 4-byte multiple. For example, a 24-bit row 101 pixels wide is 303 bytes, padded to
             ' 304.
-            lRes = AVIStreamWrite(hAviCompressed, intBmpCounter, 1, bmData.Scan0.ToInt32, _
+            lRes = AVIStreamWrite(hAviCompressed, intBmpCounter, 1, bmData.Scan0, _
                            (intStride * intHeight), 0, 0, 0)
             objBitmap.UnlockBits(bmData)
             ' Frame position in the stream. It is reset to 0 only by AVIOpenWrite, so every frame
@@ -519,7 +519,6 @@ Public Class Avi
                             4, _
                             0, _
                             0}
-            intOptions = intDefaultOptions
 
             With opts
                 If IsNothing(intOptions) Then

@@ -82,13 +82,13 @@ Partial Class frmCap
         Me.ToolStrip2.Items.AddRange(New System.Windows.Forms.ToolStripItem() {Me.tbtnStop, Me.tbtnPause, Me.tbtnRecord, Me.ToolStripButton1})
         Me.ToolStrip2.Location = New System.Drawing.Point(0, 239)
         Me.ToolStrip2.Name = "ToolStrip2"
-        Me.ToolStrip2.RightToLeft = System.Windows.Forms.RightToLeft.Yes
         Me.ToolStrip2.Size = New System.Drawing.Size(320, 25)
         Me.ToolStrip2.TabIndex = 7
         Me.ToolStrip2.Text = "ToolStrip2"
         '
         'tbtnStop
         '
+        Me.tbtnStop.Alignment = System.Windows.Forms.ToolStripItemAlignment.Right
         Me.tbtnStop.AutoToolTip = False
         Me.tbtnStop.DisplayStyle = System.Windows.Forms.ToolStripItemDisplayStyle.Text
         Me.tbtnStop.Font = New System.Drawing.Font("MS UI Gothic", 11.25!, System.Drawing.FontStyle.Bold, System.Drawing.GraphicsUnit.Point, CType(128, Byte))
@@ -100,6 +100,7 @@ Partial Class frmCap
         '
         'tbtnPause
         '
+        Me.tbtnPause.Alignment = System.Windows.Forms.ToolStripItemAlignment.Right
         Me.tbtnPause.AutoToolTip = False
         Me.tbtnPause.DisplayStyle = System.Windows.Forms.ToolStripItemDisplayStyle.Text
         Me.tbtnPause.Font = New System.Drawing.Font("MS UI Gothic", 11.25!, System.Drawing.FontStyle.Bold, System.Drawing.GraphicsUnit.Point, CType(128, Byte))
@@ -111,6 +112,7 @@ Partial Class frmCap
         '
         'tbtnRecord
         '
+        Me.tbtnRecord.Alignment = System.Windows.Forms.ToolStripItemAlignment.Right
         Me.tbtnRecord.AutoToolTip = False
         Me.tbtnRecord.DisplayStyle = System.Windows.Forms.ToolStripItemDisplayStyle.Text
         Me.tbtnRecord.Font = New System.Drawing.Font("MS UI Gothic", 11.25!, System.Drawing.FontStyle.Regular, System.Drawing.GraphicsUnit.Point, CType(128, Byte))
@@ -122,6 +124,7 @@ Partial Class frmCap
         '
         'ToolStripButton1
         '
+        Me.ToolStripButton1.Alignment = System.Windows.Forms.ToolStripItemAlignment.Right
         Me.ToolStripButton1.DisplayStyle = System.Windows.Forms.ToolStripItemDisplayStyle.Image
         Me.ToolStripButton1.ImageTransparentColor = System.Drawing.Color.Magenta
         Me.ToolStripButton1.Name = "ToolStripButton1"

@@ -226,7 +226,7 @@ Public Class frmCap
                     ' The images go in a folder beside the avi, named after it. For example,
                     ' rec.avi gets a folder named rec.
                     Dim strDirName As String = IO.Path.GetDirectoryName(Me.strFilePath) & _
-                        "\" & _
+                        IO.Path.DirectorySeparatorChar & _
                         IO.Path.GetFileNameWithoutExtension(Me.strFilePath)
                     IO.Directory.CreateDirectory(strDirName)
                     ' Rotate180FlipX flips the image top to bottom. It changes objDrawBmp itself,
@@ -234,7 +234,7 @@ Public Class frmCap
                     Call objDrawBmp.RotateFlip(RotateFlipType.Rotate180FlipX)
                     Call objDrawBmp.Save( _
                         strDirName & _
-                        "\" & _
+                        IO.Path.DirectorySeparatorChar & _
                         CStr(intRecCounter) & _
                         ".jpg", _
                         System.Drawing.Imaging.ImageFormat.Jpeg)
@@ -371,9 +371,9 @@ Public Class frmCap
                 If strSaveFolder = "" Then
                     ' The name has one-second resolution, so two recordings started in the same
                     ' second get the same path.
-                    strFilePath = Application.StartupPath & "\" & Now.ToString("yyyyMMddHHmmss") & ".avi"
+                    strFilePath = Application.StartupPath & IO.Path.DirectorySeparatorChar & Now.ToString("yyyyMMddHHmmss") & ".avi"
                 Else
-                    strFilePath = strSaveFolder & "\" & Now.ToString("yyyyMMddHHmmss") & ".avi"
+                    strFilePath = strSaveFolder & IO.Path.DirectorySeparatorChar & Now.ToString("yyyyMMddHHmmss") & ".avi"
                 End If
 
                 'Aviファイルを開く。
