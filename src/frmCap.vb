@@ -261,7 +261,8 @@ Public Class frmCap
         Try
             'キャプチャ
             Dim objPntRect As Rectangle = Me.RectangleToScreen(pnlCapture.Bounds)
-            Dim objCaptureBmp As New Bitmap(objPntRect.Width, objPntRect.Height)
+            ' 32bppRgb: libgdiplus does not flip an ARGB bitmap that has been drawn on (WriteFrame's RotateFlip).
+            Dim objCaptureBmp As New Bitmap(objPntRect.Width, objPntRect.Height, Imaging.PixelFormat.Format32bppRgb)
             Dim objCaptureGra As Graphics = Graphics.FromImage(objCaptureBmp)
             objCaptureGra.CopyFromScreen( _
             objPntRect.X, objPntRect.Y, _

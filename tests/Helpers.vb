@@ -69,9 +69,10 @@ Public MustInherit Class FormTest
         Return frm
     End Function
 
-    Protected Shared Sub AssertUprightMark(ByVal objBmp As Bitmap)
-        Assert.True(objBmp.GetPixel(10, 10).R > 200 AndAlso objBmp.GetPixel(10, 10).G < 60, objBmp.GetPixel(10, 10).ToString)
-        Assert.True(objBmp.GetPixel(10, objBmp.Height - 10).G > 100 AndAlso objBmp.GetPixel(10, objBmp.Height - 10).R < 60)
+    ''' <summary>The mark at the top left, the panel's green below it.</summary>
+    Protected Shared Sub AssertUprightMark(ByVal objTopLeft As Color, ByVal objBottomLeft As Color)
+        Assert.True(objTopLeft.R > 200 AndAlso objTopLeft.G < 60, objTopLeft.ToString)
+        Assert.True(objBottomLeft.G > 100 AndAlso objBottomLeft.R < 60, objBottomLeft.ToString)
     End Sub
 
     ''' <summary>ffprobe's codec_name, width, height, pix_fmt and nb_frames of each stream, one line each.</summary>
