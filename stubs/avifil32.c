@@ -257,7 +257,7 @@ static int finish(File *f) {
     }
     int hlen = 12 + 64;
     for (int i = 0; i < f->ns; i++) hlen += 12 + 64 + 8 + f->s[i]->fmtlen + (f->s[i]->fmtlen & 1);
-    if (hlen > room || (hlen < room && room - hlen < 8)) return E_FILEWRITE;
+    if (hlen + 8 > RESERVED || hlen > room || (hlen < room && room - hlen < 8)) return E_FILEWRITE;
     put32(&p, FCC('L', 'I', 'S', 'T')); put32(&p, hlen - 8); put32(&p, FCC('h', 'd', 'r', 'l'));
     put32(&p, FCC('a', 'v', 'i', 'h')); put32(&p, 56);
     put32(&p, v && v->info.dwRate ? (uint32_t)(1000000.0 * v->info.dwScale / v->info.dwRate) : 0);
