@@ -43,7 +43,8 @@ Public Class RecordingTests
         WriteConfig("Sound", "0")
         Dim frm As frmCap = ShowMarked(New frmCap)
         Dim strAvi As String = Record(frm, 1000)
-        Assert.Single(Streams(strAvi))
+        Dim strStreams() As String = Streams(strAvi)
+        Assert.Single(strStreams)
 
         Dim objAvi As New Avi
         objAvi.AVIOpenRead(strAvi, 0)
@@ -51,7 +52,7 @@ Public Class RecordingTests
         objAvi.AVIClose()
 
         Dim strFrames() As String = IO.Directory.GetFiles(strFolder, "*.bmp")
-        Assert.Equal(CInt(Streams(strAvi)(0).Split(","c)(4)), strFrames.Length)
+        Assert.Equal(CInt(strStreams(0).Split(","c)(4)), strFrames.Length)
         ' Read as the file header places it: libgdiplus takes the pixels from byte 54 whatever bfOffBits says.
         Dim bytBmp() As Byte = IO.File.ReadAllBytes(IO.Path.Combine(strFolder, "0.bmp"))
         Dim intWidth As Integer = BitConverter.ToInt32(bytBmp, 18), intHeight As Integer = BitConverter.ToInt32(bytBmp, 22)
