@@ -52,4 +52,33 @@ Public Class StartTests
         Main.Main(New String() {})
         Assert.Equal(New Size(420, 350), objSize)
     End Sub
+
+    <Fact>
+    Public Sub SecondStartEndsWhileFirstRuns()
+        ' Started as the README starts it: the runtime's copy named DesktopCam beside the exe.
+        Dim strBin As String = AppDomain.CurrentDomain.BaseDirectory
+        Dim strConfig As String = IO.Path.Combine(strBin, "Config.xml")
+        IO.File.Delete(strConfig)
+        Dim objInfo As New ProcessStartInfo(IO.Path.Combine(strBin, "DesktopCam"), """" & IO.Path.Combine(strBin, "DesktopCam.exe") & """") With {.UseShellExecute = False}
+        Using objFirst As Process = Process.Start(objInfo)
+            Try
+                ' The first writes Config.xml once it is past its own check.
+                Dim objWatch As Stopwatch = Stopwatch.StartNew()
+                Do Until IO.File.Exists(strConfig) OrElse objWatch.ElapsedMilliseconds > 20000
+                    Threading.Thread.Sleep(100)
+                Loop
+                Using objSecond As Process = Process.Start(objInfo)
+                    Dim blnEnded As Boolean = objSecond.WaitForExit(10000)
+                    If Not blnEnded Then objSecond.Kill()
+                    Assert.True(blnEnded)
+                    Assert.Equal(0, objSecond.ExitCode)
+                End Using
+                Assert.False(objFirst.HasExited)
+            Finally
+                objFirst.Kill()
+                objFirst.WaitForExit()
+                IO.File.Delete(strConfig)
+            End Try
+        End Using
+    End Sub
 End Class
