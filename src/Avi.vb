@@ -194,6 +194,7 @@ Public Class Avi
             intFormHandle = intHandle
             AVIFileInit()
             Dim lRes As Integer = AVIFileOpen(hAviFile, strFileName, OF_SHARE_DENY_WRITE, 0)
+            Return (lRes = 0)
         Catch ex As Exception
             CatchError(ex.ToString)
         End Try
@@ -251,7 +252,7 @@ Public Class Avi
             Dim pData As IntPtr = AVIStreamGetFrame(hGetFrame, i)
             Dim bih = New BITMAPINFOHEADER()
             bih = Marshal.PtrToStructure(pData, bih.GetType)
-            Dim bits(bih.biSizeImage) As Byte
+            Dim bits(bih.biSizeImage - 1) As Byte
             '+SizeOf... means the beginning of bitmap data
             Dim pBits As IntPtr = pData + Marshal.SizeOf(bih)
             For j As Integer = 0 To bits.Length - 1
@@ -267,6 +268,7 @@ Public Class Avi
                 bih2(j) = Marshal.ReadByte(pBits)
                 pBits += 1
             Next
+            Marshal.FreeHGlobal(hMem)
             'bmpfileheader:
             Dim bfh As New BITMAPFILEHEADER
             ' File signature, written as the first two bytes of the file.
@@ -302,6 +304,7 @@ Public Class Avi
             AVIFileInit()
             Dim lRes As Integer = AVIFileOpen(hAviFile, strFileName, OF_CREATE Or OF_WRITE, 0)
             intBmpCounter = 0
+            Return (lRes = 0)
         Catch ex As Exception
             CatchError(ex.ToString)
         End Try
@@ -554,6 +557,7 @@ Public Class Avi
                 ' stream actually used.
                 SetConfig(Application.StartupPath & "\Config.xml", values)
             End With
+            Marshal.FreeHGlobal(ppOptions)
             ' Tells the compressor what WriteFrame will hand it: uncompressed 24-bit bottom-up
             ' rows of stride times height bytes. It has to be set on the compressed stream before
             ' the first AVIStreamWrite.
@@ -594,13 +598,14 @@ Public Class Avi
             ' For example, 44100 samples of 4 bytes need 176400 bytes.
             Dim iBufferSize As Integer = AVIStreamLength(iWavStreamHandle) * id.dwSampleSize
             Dim pb As IntPtr = Marshal.AllocHGlobal(iBufferSize)
-            lRes = AVIStreamRead(iWavStreamHandle, 0, iBufferSize, pb, iBufferSize, 0, 0)
+            lRes = AVIStreamRead(iWavStreamHandle, 0, AVIStreamLength(iWavStreamHandle), pb, iBufferSize, 0, 0)
             ' Reuses the wave stream's own STREAMINFO, so its rate, scale and sample size carry
             ' over to the new stream.
             lRes = AVIFileCreateStream(iAviHandle, iNewAviStreamHandle, id)
             lRes = AVIStreamSetFormat(iNewAviStreamHandle, 0, waveheader, Marshal.SizeOf(waveheader))
             ' The whole sound track goes in as a single key-frame chunk.
-            lRes = AVIStreamWrite(iNewAviStreamHandle, 0, iBufferSize, pb, iBufferSize, AVIIF_KEYFRAME, 0, 0)
+            lRes = AVIStreamWrite(iNewAviStreamHandle, 0, AVIStreamLength(iWavStreamHandle), pb, iBufferSize, AVIIF_KEYFRAME, 0, 0)
+            UniteFiles = (lRes = 0)
             lRes = AVIStreamRelease(iNewAviStreamHandle)
 
             Marshal.FreeHGlobal(pb)

@@ -57,7 +57,7 @@ Module Main
             End If
 
             ' A missing or unreadable file reads as version "0", which fails the check, so it is
-            ' rebuilt. The comparison is on strings, character by character, so "5.1.0" passes and
+            ' rebuilt. The comparison is by version number, so "5.1.0" and "10.0.0" pass and
             ' "4.9.9" fails.
             If Not CheckVersion(strConfigXml, "5.0.0") Then  'Config.xml 不存在则重新生成
                 ' FormatConfig only writes when the file is absent, so an outdated file has to be
@@ -82,7 +82,8 @@ Module Main
         ' If the comparison throws, this default stands and the existing file is kept.
         CheckVersion = True
         Try
-            If GetVersion(strXmlPath) >= strVersion Then
+            Dim objVersion As Version = Nothing
+            If Version.TryParse(GetVersion(strXmlPath), objVersion) AndAlso objVersion >= New Version(strVersion) Then
                 Return (True)
             Else
                 Return (False)
@@ -97,11 +98,11 @@ Module Main
         Try
             If IO.File.Exists(strXmlPath) = True Then
                 Dim dsTmp As New DataSet
-                ' The stream is closed before returning, so callers can reopen the same path for
-                ' writing.
-                Dim xmlfs As New IO.FileStream(strXmlPath, IO.FileMode.Open)
-                dsTmp.ReadXml(xmlfs)
-                xmlfs.Close()
+                ' The stream is closed before returning, even when reading throws, so callers can
+                ' reopen the same path for writing.
+                Using xmlfs As New IO.FileStream(strXmlPath, IO.FileMode.Open)
+                    dsTmp.ReadXml(xmlfs)
+                End Using
                 Return (dsTmp)
             Else
                 Return Nothing
@@ -178,13 +179,15 @@ Module Main
 
         Try
             ' The whole file is read back and rewritten, so every setting except Width and Height
-            ' keeps its stored value.
+            ' keeps its stored value. A file that can't be read is left as it is.
             ds = GetDataSet(strXmlPath)
             If Not IsNothing(ds) Then
                 dr = ds.Tables(0).Rows(0)
                 dr("Width") = intWidth
                 dr("Height") = intHeight
                 ds.AcceptChanges()
+            Else
+                Exit Sub
             End If
 
             ' The file is only opened for writing here, after GetDataSet has finished reading it

@@ -13,21 +13,21 @@ Public Class Wav
         strval = "open new type waveaudio alias WavFile"
         mciSendString(strval, Nothing, 0, 0)
         strval = "record WavFile"
-        mciSendString(strval, Nothing, 0, 0)
+        RecordStart = (mciSendString(strval, Nothing, 0, 0) = 0)
     End Function
 
     Public Function RecordPause() As Boolean
         Dim strval As String
 
         strval = "pause WavFile"
-        mciSendString(strval, Nothing, 0, 0)
+        RecordPause = (mciSendString(strval, Nothing, 0, 0) = 0)
     End Function
 
     Public Function RecordResume() As Boolean
         Dim strval As String
 
         strval = "resume WavFile"
-        mciSendString(strval, Nothing, 0, 0)
+        RecordResume = (mciSendString(strval, Nothing, 0, 0) = 0)
 
     End Function
 
@@ -38,8 +38,9 @@ Public Class Wav
         ' recording.
         StrVal = "stop WavFile"
         mciSendString(StrVal, Nothing, 0, 0)
-        StrVal = "save WavFile " & strFile
-        mciSendString(StrVal, Nothing, 0, 0)
+        ' The path is quoted, as MCI takes a path that holds spaces only in quotes.
+        StrVal = "save WavFile """ & strFile & """"
+        RecordStop = (mciSendString(StrVal, Nothing, 0, 0) = 0)
         StrVal = "close WavFile"
         mciSendString(StrVal, Nothing, 0, 0)
     End Function

@@ -175,7 +175,8 @@ Public Class frmCap
     Private Sub BackgroundWorker_ProgressChanged(ByVal sender As Object, _
         ByVal e As System.ComponentModel.ProgressChangedEventArgs)
         'バックグラウンドタスク実行
-        Call Recording()
+        ' A frame still queued when ■ or || was pressed is dropped.
+        If blnRecording Then Call Recording()
     End Sub
 
     'バックグラウンド処理が終わったときの処理
@@ -294,6 +295,7 @@ Public Class frmCap
                 objPointImage.X = objPoint.X
                 objPointImage.Y = objPoint.Y
                 Cursor.Current.Draw(objCaptureGra, objPointImage)
+                AttachThreadInput(GetWindowThreadProcessId(intWindID, 0), GetWindowThreadProcessId(Me.Handle, 0), False)
             End If
 
             'キャプチャをイメージから破棄
@@ -399,8 +401,9 @@ Public Class frmCap
                         Me.objStopwatch.Start()
                     Else
                         ' blnRecording is still False here, so the stop handler only restores the
-                        ' window settings and skips closing the files.
+                        ' window settings and skips closing the files; the Avi file is closed here.
                         Me.tbtnStop.PerformClick()
+                        Call objAVI.AVIClose()
                         Try
                             IO.File.Delete(Me.strFilePath)
                         Catch ex As Exception
@@ -411,6 +414,9 @@ Public Class frmCap
                     End If
                 Catch ex As Exception
                     CatchError(ex.ToString)
+                    Me.tbtnStop.PerformClick()
+                    Call objAVI.AVIClose()
+                    Exit Sub
                 Finally
                     objDrawBmp.Dispose()
                 End Try
@@ -443,7 +449,7 @@ Public Class frmCap
                 blnRecording = False
                 Call objWAV.RecordPause()
                 Me.tbtnPause.Checked = True
-            Else
+            ElseIf blnPause = True Then
                 '再開
                 blnPause = False
                 Me.objStopwatch.Start()

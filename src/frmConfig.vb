@@ -141,13 +141,14 @@ Public Class frmConfig
            'XMLファイルに書き込む
            Dim dw As New XmlTextWriter(strXmlPath, Encoding.UTF8)
            dw.Formatting = Formatting.Indented
-           ' Errors while writing are reported but do not change the return value. The writer is
+           ' Errors while writing are reported and make the return value False. The writer is
            ' always closed so the file is released.
            Try
               dw.WriteStartDocument()
               objDs.WriteXml(dw)
               dw.WriteEndDocument()
            Catch ex As Exception
+              IsSuccess = False
               CatchError(ex.ToString)
            Finally
               dw.Close()
@@ -187,7 +188,7 @@ Public Class frmConfig
         End If
 
      End With
-
+     objFolderDlg.Dispose()
 
   End Sub
 

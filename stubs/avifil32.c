@@ -91,8 +91,9 @@ static Stream *stream_of(int32_t h) {
     return o && (o->type == T_STREAM || o->type == T_COMPRESSED) ? o->s : NULL;
 }
 
+/* Samples: as many as the header says or the writes gave for sample-size streams, else chunks. */
 static int32_t length(Stream *s) {
-    return s->info.dwSampleSize ? (int32_t)(s->bytes / s->info.dwSampleSize) : s->n;
+    return s->info.dwSampleSize ? (int32_t)s->info.dwLength : s->n;
 }
 
 static int read_at(File *f, int64_t off, void *p, size_t n) {
@@ -188,7 +189,7 @@ static int parse(File *f) {
     s->info.fccType = FCC('a', 'u', 'd', 's');
     s->info.dwScale = s->info.dwSampleSize = align;
     s->info.dwRate = avg;
-    s->info.dwLength = length(s);
+    s->info.dwLength = (uint32_t)(s->bytes / align);
     f->writable = 0; /* streams are only added to AVI files */
     return 0;
 }
@@ -345,6 +346,7 @@ int32_t AVIFileCreateStreamA(int32_t pfile, int32_t *ppavi, const Info *psi) {
     Stream *s = new_stream(o->f);
     if (!s) return E_UNSUPPORTED;
     s->info = *psi;
+    s->info.dwLength = 0; /* a new stream is as long as what is written to it */
     o->f->dirty = 1;
     *ppavi = add_obj(T_STREAM, o->f, s);
     return 0;
@@ -416,7 +418,10 @@ int32_t AVIStreamWrite(int32_t pavi, int32_t start, int32_t samples, const uint8
     int n = stream_index(o->f, o->s), r;
     if (written) *written = samples;
     if (bytes) *bytes = cb;
-    if (o->type == T_STREAM) return put(o->f, n, buf, cb, flags);
+    if (o->type == T_STREAM) {
+        if ((r = put(o->f, n, buf, cb, flags)) == 0) o->s->info.dwLength += samples;
+        return r;
+    }
     if (!o->codec) return put(o->f, n, buf, cb, KEYFRAME);
     if (!o->frame) return E_BADFORMAT;
     if (cb < o->stride * o->h) return E_BADFORMAT;

@@ -1,10 +1,10 @@
 /* Stand-in for Windows' WINMM.dll, built as libWINMM.so for Mono: mciSendStringA for the one
  * waveaudio device that Wav.vb drives (open new type waveaudio alias A; record, pause, resume,
- * stop, save A FILE, close). The microphone is a device, so this is a plain stand-in: it takes
- * samples in the format a new waveaudio device starts with (PCM, 11025 Hz, 8 bit, mono) for as
- * long as it is recording, pauses left out, and save writes a WAV with that many samples. They
- * come from the WAV file named by WAVEIN_FILE (PCM data in that format, from its start, silence
- * after its end), else silence. */
+ * stop, save A FILE or save A "FILE", close). The microphone is a device, so this is a plain
+ * stand-in: it takes samples in the format a new waveaudio device starts with (PCM, 11025 Hz,
+ * 8 bit, mono) for as long as it is recording, pauses left out, and save writes a WAV with that
+ * many samples. They come from the WAV file named by WAVEIN_FILE (PCM data in that format, from
+ * its start, silence after its end), else silence. */
 #include <stdint.h>
 #include <stdio.h>
 #include <stdlib.h>
@@ -13,6 +13,7 @@
 #include <time.h>
 
 #define RATE 11025
+#define MCIERR_UNRECOGNIZED_KEYWORD 259
 #define MCIERR_UNRECOGNIZED_COMMAND 261
 #define MCIERR_INVALID_DEVICE_NAME 263
 #define MCIERR_DEVICE_OPEN 265
@@ -84,9 +85,14 @@ int32_t mciSendStringA(const char *cmd, void *ret, int32_t retlen, int32_t hwnd)
     } else if (!strcasecmp(verb, "pause") || !strcasecmp(verb, "stop")) {
         halt();
     } else if (!strcasecmp(verb, "save")) {
+        /* The file name is one word, or a quoted string that may hold spaces. */
+        char file[1024];
+        int end = 0;
         halt();
-        while (cmd[rest] == ' ') rest++;
-        return cmd[rest] ? save(cmd + rest) : MCIERR_FILE_NOT_SAVED;
+        if (sscanf(cmd + rest, " \"%1023[^\"]\"%n", file, &end) < 1 && sscanf(cmd + rest, " %1023s%n", file, &end) < 1)
+            return MCIERR_FILE_NOT_SAVED;
+        while (cmd[rest + end] == ' ') end++;
+        return cmd[rest + end] ? MCIERR_UNRECOGNIZED_KEYWORD : save(file);
     } else if (!strcasecmp(verb, "close")) {
         halt();
         opened = 0;

@@ -80,6 +80,15 @@ Public MustInherit Class FormTest
         Return Encoding.ASCII.GetString(Run("ffprobe", "-v error -show_entries stream=codec_name,width,height,pix_fmt,nb_frames -of csv=p=0 """ & strAvi & """")).Split({vbLf}, StringSplitOptions.RemoveEmptyEntries)
     End Function
 
+    Protected Shared Sub WriteWav(ByVal strWav As String, ByVal intRate As Integer, ByVal shtChannels As Short, ByVal shtBits As Short, ByVal bytData() As Byte)
+        Dim shtAlign As Short = CShort(shtChannels * shtBits \ 8)
+        Using objOut As New IO.BinaryWriter(IO.File.Create(strWav))
+            objOut.Write(Encoding.ASCII.GetBytes("RIFF")) : objOut.Write(36 + bytData.Length) : objOut.Write(Encoding.ASCII.GetBytes("WAVEfmt "))
+            objOut.Write(16) : objOut.Write(CShort(1)) : objOut.Write(shtChannels) : objOut.Write(intRate) : objOut.Write(intRate * shtAlign) : objOut.Write(shtAlign) : objOut.Write(shtBits)
+            objOut.Write(Encoding.ASCII.GetBytes("data")) : objOut.Write(bytData.Length) : objOut.Write(bytData)
+        End Using
+    End Sub
+
     Protected Shared Function Run(ByVal strFile As String, ByVal strArgs As String) As Byte()
         Dim objInfo As New ProcessStartInfo(strFile, strArgs) With {.UseShellExecute = False, .RedirectStandardOutput = True}
         Using objProcess As Process = Process.Start(objInfo), objOut As New IO.MemoryStream

@@ -22,9 +22,7 @@ Public Class OptionsTests
         Dim strAvi As String = Record(ShowMarked(New frmCap), 1000)
         Dim strJpegs As String = IO.Path.Combine(strFolder, IO.Path.GetFileNameWithoutExtension(strAvi))
         Dim strNames() As String = IO.Directory.GetFiles(strJpegs).Select(Function(f) IO.Path.GetFileName(f)).OrderBy(Function(f) CInt(f.Split("."c)(0))).ToArray()
-        ' A frame that was on its way when ■ came still leaves its JPEG, and nothing in the closed AVI.
-        Dim intFrames As Integer = CInt(Streams(strAvi)(0).Split(","c)(4))
-        Assert.InRange(strNames.Length, intFrames, intFrames + 1)
+        Assert.Equal(CInt(Streams(strAvi)(0).Split(","c)(4)), strNames.Length)
         Assert.Equal(Enumerable.Range(1, strNames.Length).Select(Function(i) i & ".jpg"), strNames)
         Using objJpeg As New Bitmap(IO.Path.Combine(strJpegs, "1.jpg"))
             AssertUprightMark(objJpeg.GetPixel(10, 10), objJpeg.GetPixel(10, objJpeg.Height - 10))

@@ -9,17 +9,15 @@ Public Class RecordingTests
             bytSamples(i) = CByte((i * 7) Mod 256)
         Next
         Dim strWav As String = IO.Path.Combine(strFolder, "in.wav")
-        Using objOut As New IO.BinaryWriter(IO.File.Create(strWav))
-            objOut.Write(Encoding.ASCII.GetBytes("RIFF")) : objOut.Write(36 + bytSamples.Length) : objOut.Write(Encoding.ASCII.GetBytes("WAVEfmt "))
-            objOut.Write(16) : objOut.Write(CShort(1)) : objOut.Write(CShort(1)) : objOut.Write(11025) : objOut.Write(11025) : objOut.Write(CShort(1)) : objOut.Write(CShort(8))
-            objOut.Write(Encoding.ASCII.GetBytes("data")) : objOut.Write(bytSamples.Length) : objOut.Write(bytSamples)
-        End Using
+        WriteWav(strWav, 11025, 1, 8, bytSamples)
         Environment.SetEnvironmentVariable("WAVEIN_FILE", strWav)
         WriteConfig()
         Dim frm As New frmCap
         frm.Show()
         Pump(300)
 
+        ' || before any recording does nothing.
+        frm.tbtnPause.PerformClick()
         frm.tbtnRecord.PerformClick()
         Pump(2000)
         frm.tbtnPause.PerformClick()
@@ -47,7 +45,7 @@ Public Class RecordingTests
         Assert.Single(strStreams)
 
         Dim objAvi As New Avi
-        objAvi.AVIOpenRead(strAvi, 0)
+        Assert.True(objAvi.AVIOpenRead(strAvi, 0))
         objAvi.ReadFrame(strFolder)
         objAvi.AVIClose()
 
@@ -66,6 +64,34 @@ Public Class RecordingTests
     End Sub
 
     <Fact>
+    Public Sub SoundOfWiderSamplesIsJoinedAtItsOwnLength()
+        WriteConfig()
+        Dim strAvi As String = IO.Path.Combine(strFolder, "a.avi"), strWav As String = IO.Path.Combine(strFolder, "b.wav")
+        Dim objAvi As New Avi
+        Assert.True(objAvi.AVIOpenWrite(strAvi, 0))
+        Using objBmp As New Bitmap(64, 48)
+            objAvi.PreWriteFrame(objBmp, 10, False)
+            objAvi.WriteFrame(objBmp)
+        End Using
+        objAvi.AVIClose()
+        ' One second of 16-bit stereo: 8000 samples of 4 bytes, and as many in the joined stream.
+        WriteWav(strWav, 8000, 2, 16, New Byte(8000 * 4 - 1) {})
+        Assert.True(New Avi().UniteFiles(strAvi, strWav))
+        Assert.Equal("pcm_s16le,8000", Streams(strAvi)(1))
+    End Sub
+
+    <Fact>
+    Public Sub SoundIsSavedUnderAPathWithSpacesAndAFailedSaveIsReported()
+        Dim objWav As New Wav
+        Dim strWav As String = IO.Path.Combine(strFolder, "with space.wav")
+        objWav.RecordStart()
+        Assert.True(objWav.RecordStop(strWav))
+        Assert.True(IO.File.Exists(strWav))
+        objWav.RecordStart()
+        Assert.False(objWav.RecordStop(IO.Path.Combine(strFolder, "missing", "x.wav")))
+    End Sub
+
+    <Fact>
     Public Sub CompressOptionsAreNothingForMissingOrBrokenConfig()
         Dim strXml As String = IO.Path.Combine(strFolder, "Config.xml")
         Assert.Null(New Avi().GetCompressOptions(strXml))
@@ -73,5 +99,11 @@ Public Class RecordingTests
         Assert.Equal({0, 1668707181, 0, 10000, 0, 8, 0, 0, 0, 4, 0, 0}, New Avi().GetCompressOptions(strXml))
         IO.File.WriteAllText(strXml, IO.File.ReadAllText(strXml).Replace(">1668707181<", ">msvc<"))
         Assert.Null(New Avi().GetCompressOptions(strXml))
+        ' A file that isn't XML reads as Nothing, and SetConfig then writes it anew.
+        IO.File.WriteAllText(strXml, "<DataSet><Data>")
+        Assert.Null(New Avi().GetCompressOptions(strXml))
+        Dim intValues() As Integer = {0, 541215044, 0, 0, 0, 8, 0, 0, 0, 0, 0, 0}
+        Call New Avi().SetConfig(strXml, intValues)
+        Assert.Equal(intValues, New Avi().GetCompressOptions(strXml))
     End Sub
 End Class
