@@ -213,8 +213,8 @@ Public Class Avi
             iStart = AVIStreamStart(hAviStream)
             iLen = AVIStreamLength(hAviStream)
 
-            Dim strTI As New STREAMINFO
-            lRes = AVIStreamInfo(hAviStream, strTI, Marshal.SizeOf(strTI))
+            Dim strStreamInfo As New STREAMINFO
+            lRes = AVIStreamInfo(hAviStream, strStreamInfo, Marshal.SizeOf(strStreamInfo))
 
             Dim bih As New BITMAPINFOHEADER
             'DIB = Device Independend Bitmap: the frame position has to be translated
@@ -223,8 +223,8 @@ Public Class Avi
             bih.biClrImportant = 0
             bih.biClrUsed = 0
             bih.biCompression = 0 'BI_RGB --> bitmap must be uncompressed
-            bih.biHeight = strTI.rcFrame.bottom
-            bih.biWidth = strTI.rcFrame.right
+            bih.biHeight = strStreamInfo.rcFrame.bottom
+            bih.biWidth = strStreamInfo.rcFrame.right
             bih.biPlanes = 1
             bih.biSize = 40 '=sizeof(BITMAPINFOHEADER)
             bih.biXPelsPerMeter = 0
@@ -442,21 +442,21 @@ Public Class Avi
                 objDataSet = Main.TemplateDS
                 ' Create a new row of data that matches the
                 '   table schema.
-                Dim newCustomersRow As DataRow = objDataSet.Tables(0).NewRow()
-                newCustomersRow("fccType") = intCompressOptions(0)
-                newCustomersRow("fccHandler") = intCompressOptions(1)
-                newCustomersRow("dwKeyFrameEvery") = intCompressOptions(2)
-                newCustomersRow("dwQuality") = intCompressOptions(3)
-                newCustomersRow("dwBytesPerSecond") = intCompressOptions(4)
-                newCustomersRow("dwFlags") = intCompressOptions(5)
-                newCustomersRow("lpFormat") = intCompressOptions(6)
-                newCustomersRow("cbFormat") = intCompressOptions(7)
-                newCustomersRow("lpParms") = intCompressOptions(8)
-                newCustomersRow("cbParms") = intCompressOptions(9)
-                newCustomersRow("dwInterleaveEvery") = intCompressOptions(10)
-                newCustomersRow("Width") = 0
-                newCustomersRow("Height") = 0
-                objDataSet.Tables(0).Rows.Add(newCustomersRow)
+                Dim objNewRow As DataRow = objDataSet.Tables(0).NewRow()
+                objNewRow("fccType") = intCompressOptions(0)
+                objNewRow("fccHandler") = intCompressOptions(1)
+                objNewRow("dwKeyFrameEvery") = intCompressOptions(2)
+                objNewRow("dwQuality") = intCompressOptions(3)
+                objNewRow("dwBytesPerSecond") = intCompressOptions(4)
+                objNewRow("dwFlags") = intCompressOptions(5)
+                objNewRow("lpFormat") = intCompressOptions(6)
+                objNewRow("cbFormat") = intCompressOptions(7)
+                objNewRow("lpParms") = intCompressOptions(8)
+                objNewRow("cbParms") = intCompressOptions(9)
+                objNewRow("dwInterleaveEvery") = intCompressOptions(10)
+                objNewRow("Width") = 0
+                objNewRow("Height") = 0
+                objDataSet.Tables(0).Rows.Add(objNewRow)
                 objDataSet.AcceptChanges()
             End If
 
@@ -588,20 +588,20 @@ Public Class Avi
             lRes = AVIFileOpen(iWavHandle, strWavFileName, OF_READWRITE, 0)
             lRes = AVIFileGetStream(iWavHandle, iWavStreamHandle, streamtypeAUDIO, 0)
 
-            Dim id As New STREAMINFO
-            lRes = AVIStreamInfo(iWavStreamHandle, id, Marshal.SizeOf(id))
+            Dim strWavInfo As New STREAMINFO
+            lRes = AVIStreamInfo(iWavStreamHandle, strWavInfo, Marshal.SizeOf(strWavInfo))
 
             Dim waveheader As New PCMWAVEFORMAT
             Dim iFormatSize As Integer = Marshal.SizeOf(waveheader)
             lRes = AVIStreamReadFormat(iWavStreamHandle, 0, waveheader, iFormatSize)
             ' The stream length is in samples, so the buffer size is samples times sample size.
             ' For example, 44100 samples of 4 bytes need 176400 bytes.
-            Dim iBufferSize As Integer = AVIStreamLength(iWavStreamHandle) * id.dwSampleSize
+            Dim iBufferSize As Integer = AVIStreamLength(iWavStreamHandle) * strWavInfo.dwSampleSize
             Dim pb As IntPtr = Marshal.AllocHGlobal(iBufferSize)
             lRes = AVIStreamRead(iWavStreamHandle, 0, AVIStreamLength(iWavStreamHandle), pb, iBufferSize, 0, 0)
             ' Reuses the wave stream's own STREAMINFO, so its rate, scale and sample size carry
             ' over to the new stream.
-            lRes = AVIFileCreateStream(iAviHandle, iNewAviStreamHandle, id)
+            lRes = AVIFileCreateStream(iAviHandle, iNewAviStreamHandle, strWavInfo)
             lRes = AVIStreamSetFormat(iNewAviStreamHandle, 0, waveheader, Marshal.SizeOf(waveheader))
             ' The whole sound track goes in as a single key-frame chunk.
             lRes = AVIStreamWrite(iNewAviStreamHandle, 0, AVIStreamLength(iWavStreamHandle), pb, iBufferSize, AVIIF_KEYFRAME, 0, 0)

@@ -198,16 +198,16 @@ Public Class frmCap
                 'コマを記録
                 Dim intTimeCount As Integer = CInt(objStopwatch.ElapsedMilliseconds / 1000)
                 ' Hours, minutes and seconds. For example, 3725 seconds shows as 01:02:05.
-                Dim strIntV As String = Format(intTimeCount \ 3600, "00")
-                Dim strIntB As String = Format((intTimeCount \ 60) Mod 60, "00")
-                Dim strIntS As String = Format(intTimeCount Mod 60, "00")
+                Dim strHours As String = Format(intTimeCount \ 3600, "00")
+                Dim strMinutes As String = Format((intTimeCount \ 60) Mod 60, "00")
+                Dim strSeconds As String = Format(intTimeCount Mod 60, "00")
                 ' The sound size is estimated at 0.01 MB per second. For example, 300 seconds adds
                 ' 3 MB to the shown size.
                 Dim intWavSize As Integer = CInt(intTimeCount * 0.01)
 
                 Me.tlblInfo.Text = CStr(pnlCapture.Width) & "×" & CStr(pnlCapture.Height) & _
                 "  " & CStr(GetFileSize(strFilePath) + intWavSize) & "MB  " & _
-                strIntV & ":" & strIntB & ":" & strIntS
+                strHours & ":" & strMinutes & ":" & strSeconds
 
                 ' The size is in whole megabytes and is checked before writing, so no frame is
                 ' added once the file is over 1990.
