@@ -175,8 +175,8 @@ Public Class Avi
     ''' Integer copies of the stream type constants, because the declared API functions take
     ''' Integer.
     ''' </summary>
-    Private intStreamTypeVideo As Integer = &H73646976 'streamtypeVIDEO
-    Private intStreamTypeAudio As Integer = &H73647561 'streamtypeAUDIO
+    Private intStreamTypeVideo As Integer = streamtypeVIDEO
+    Private intStreamTypeAudio As Integer = streamtypeAUDIO
     Private intFccHandler As Integer = 0
     Private intWidth As Integer
     Private intHeight As Integer
