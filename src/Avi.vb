@@ -388,12 +388,10 @@ Public Class Avi
     Public Function GetCompressOptions(ByVal strXmlPath As String) As Integer()
         Dim intResult(11) As Integer
         Try
-            Dim blnIsNothing As Boolean
             If File.Exists(strXmlPath) Then
                 Dim objDataSet As DataSet = Main.GetDataSet(strXmlPath)
 
-                blnIsNothing = IsNothing(objDataSet)
-                If blnIsNothing Then
+                If IsNothing(objDataSet) Then
                     intResult = Nothing
                 Else
                     intResult(0) = CInt(objDataSet.Tables(0).Rows(0)("fccType"))
@@ -510,18 +508,6 @@ Public Class Avi
             intPo = ppOptions.ToInt32
             'Get(if available) and check Compress Options:
             Dim intOptions() As Integer = GetCompressOptions(Application.StartupPath & "\Config.xml")
-            Dim intDefaultOptions() As Integer = {0, _
-                            &H6376736D, _
-                            0, _
-                            10000, _
-                            0, _
-                            &H8, _
-                            0, _
-                            0, _
-                            0, _
-                            4, _
-                            0, _
-                            0}
 
             With opts
                 If IsNothing(intOptions) Then

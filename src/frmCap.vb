@@ -77,7 +77,7 @@ Public Class frmCap
             " β3バージョン"
 
             'メッセージ表示
-            Me.tlblInfo.Text = CStr(pnlCapture.Width) & "×" & CStr(pnlCapture.Height)
+            Me.tlblInfo.Text = pnlCapture.Width & "×" & pnlCapture.Height
             Me.TopMost = True
 
         Catch ex As Exception
@@ -95,9 +95,7 @@ Public Class frmCap
                 ' Sleeping yields the CPU between checks. Frame timing can be no finer than how
                 ' often this sleep wakes.
                 System.Threading.Thread.Sleep(1)
-                Dim dblTicks As Double = objStopwatch.ElapsedTicks
-                Dim dblFrequency As Double = Stopwatch.Frequency
-                Dim dblNow As Double = dblTicks / dblFrequency
+                Dim dblNow As Double = objStopwatch.ElapsedTicks / Stopwatch.Frequency
                 ' While paused the stopwatch is stopped, so dblNow stops advancing and no frame is
                 ' reported.
                 If dblNow >= dblNextTime Then
@@ -205,7 +203,7 @@ Public Class frmCap
                 ' 3 MB to the shown size.
                 Dim intWavSize As Integer = CInt(intTimeCount * 0.01)
 
-                Me.tlblInfo.Text = CStr(pnlCapture.Width) & "×" & CStr(pnlCapture.Height) & _
+                Me.tlblInfo.Text = pnlCapture.Width & "×" & pnlCapture.Height & _
                 "  " & CStr(GetFileSize(strFilePath) + intWavSize) & "MB  " & _
                 strHours & ":" & strMinutes & ":" & strSeconds
 
@@ -236,7 +234,7 @@ Public Class frmCap
                     Call objDrawBmp.Save( _
                         strDirName & _
                         IO.Path.DirectorySeparatorChar & _
-                        CStr(intRecCounter) & _
+                        intRecCounter & _
                         ".jpg", _
                         System.Drawing.Imaging.ImageFormat.Jpeg)
                 End If
@@ -334,7 +332,7 @@ Public Class frmCap
 #Region "フォーム"
     '幅調整
     Private Sub frmCap_Resize(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Resize
-        Me.tlblInfo.Text = CStr(pnlCapture.Width) & "×" & CStr(pnlCapture.Height)
+        Me.tlblInfo.Text = pnlCapture.Width & "×" & pnlCapture.Height
     End Sub
 
     Private Sub frmCap_Move(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Move

@@ -116,7 +116,7 @@ Public Class frmConfig
            dr("lpParms") = 0
            dr("cbParms") = 0
            dr("dwInterleaveEvery") = 0
-           dr("SaveFolder") = CStr(Me.txtSaveFolder.Text)
+           dr("SaveFolder") = Me.txtSaveFolder.Text
            ' This is the inverse of the load step: 5 frames per second is stored as 200. The text
            ' box is read-only, so only the trackbar or LoadConfig sets it.
            dr("Interval") = 1000 / CDbl(Me.txtFrameRate.Text)
@@ -175,7 +175,6 @@ Public Class frmConfig
 
   Private Sub btnSaveFolder_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnSaveFolder.Click
      Dim objFolderDlg As New FolderBrowserDialog
-     Dim objStrSelectedPath As String
 
      With objFolderDlg
         .Description = "保存先フォルダを指定してください。"
@@ -183,8 +182,7 @@ Public Class frmConfig
         .ShowNewFolderButton = True
 
         If (.ShowDialog() = DialogResult.OK) Then
-           objStrSelectedPath = .SelectedPath
-           Me.txtSaveFolder.Text = objStrSelectedPath
+           Me.txtSaveFolder.Text = .SelectedPath
         End If
 
      End With
