@@ -173,7 +173,7 @@ Module Main
     End Function
 
     '寫入 Windows 尺寸
-    Public Sub SetSizeConfig(ByVal strXmlPath As String, ByRef intWidth As Integer, ByVal intHeight As Integer)
+    Public Sub SetSizeConfig(ByVal strXmlPath As String, ByVal intWidth As Integer, ByVal intHeight As Integer)
         Dim ds As DataSet
         Dim dr As DataRow
 
