@@ -582,15 +582,16 @@ Public Class Avi
             lRes = AVIStreamReadFormat(iWavStreamHandle, 0, waveheader, iFormatSize)
             ' The stream length is in samples, so the buffer size is samples times sample size.
             ' For example, 44100 samples of 4 bytes need 176400 bytes.
-            Dim iBufferSize As Integer = AVIStreamLength(iWavStreamHandle) * strWavInfo.dwSampleSize
+            Dim iSamples As Integer = AVIStreamLength(iWavStreamHandle)
+            Dim iBufferSize As Integer = iSamples * strWavInfo.dwSampleSize
             Dim pb As IntPtr = Marshal.AllocHGlobal(iBufferSize)
-            lRes = AVIStreamRead(iWavStreamHandle, 0, AVIStreamLength(iWavStreamHandle), pb, iBufferSize, 0, 0)
+            lRes = AVIStreamRead(iWavStreamHandle, 0, iSamples, pb, iBufferSize, 0, 0)
             ' Reuses the wave stream's own STREAMINFO, so its rate, scale and sample size carry
             ' over to the new stream.
             lRes = AVIFileCreateStream(iAviHandle, iNewAviStreamHandle, strWavInfo)
             lRes = AVIStreamSetFormat(iNewAviStreamHandle, 0, waveheader, Marshal.SizeOf(waveheader))
             ' The whole sound track goes in as a single key-frame chunk.
-            lRes = AVIStreamWrite(iNewAviStreamHandle, 0, AVIStreamLength(iWavStreamHandle), pb, iBufferSize, AVIIF_KEYFRAME, 0, 0)
+            lRes = AVIStreamWrite(iNewAviStreamHandle, 0, iSamples, pb, iBufferSize, AVIIF_KEYFRAME, 0, 0)
             UniteFiles = (lRes = 0)
             lRes = AVIStreamRelease(iNewAviStreamHandle)
 
